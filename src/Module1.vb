@@ -95,8 +95,10 @@ Module Module1
         ' This line runs only when the send above threw. ToString throws if the correo_defecto key
         ' is absent.
         correodefecto = ConfigurationSettings.AppSettings("correo_defecto").ToString
+        BaseDatos = ConfigurationSettings.AppSettings("base_datos").ToString
 
         Try
+            BuscarDTEOkEnvioOC()
             End
         Catch ex As Exception
             Console.WriteLine("Error al crear la conexión:" & vbCrLf & ex.Message)
