@@ -71,8 +71,11 @@ Module Module1
                     ' Arguments map by position to the parameters, not to the local names: 0
                     ' sender, 1 password, 2 SMTP host, 3 port, 4 attachment path, 5 recipient, 6
                     ' subject, 7 body, 8 display name. SSL is always on.
-                    EnviaCorreo(Folio, rutemis, body, rutrec, TipoDte, asunto, Puerto, servidorsii, "", True, adjunto)
-                    Console.WriteLine("Correo enviado correctamente")
+                    If EnviaCorreo(Folio, rutemis, body, rutrec, TipoDte, asunto, Puerto, servidorsii, "", True, adjunto) Then
+                        Console.WriteLine("Correo enviado correctamente")
+                    Else
+                        Console.WriteLine("Error de envio de correo")
+                    End If
                     End
                 Catch ex As Exception
                     Console.WriteLine("Error de envio de correo")
@@ -134,97 +137,105 @@ Module Module1
             Dim UBIORIGEN As String
             Dim FIRMA_XML1 As String
 
-            ' A DBNull field fails the String assignment. The outer empty Catch then ends the
-            ' whole loop.
+            ' A DBNull field fails the String assignment, and malformed XML fails LoadXml. The
+            ' Catch in the loop reports that row and goes on with the next.
             While dr.Read
-                RutEmisorDte = dr.Item("RUTEMIS")
-                RUTRECEPTOR = dr.Item("RUTREC")
-                UBIORIGEN = dr.Item("UBI_ORI")
-                FIRMA_XML1 = dr.Item("XML_FIR_CL")
-                Folio_dte = dr.Item("FOLIO_DTE")
-                TipoDte = dr.Item("TIPO_DTE")
-
-
-                Dim Documento As XmlDocument = New XmlDocument()
-                ' Keeps the whitespace of the signed XML as loaded, because any change to the
-                ' signed content breaks the signature.
-                Documento.PreserveWhitespace = True
-                '// Cargamos el documento XML y lo almacenamos internamente.
-                Documento.LoadXml(FIRMA_XML1)
-
                 Try
-                    ' For example, type 33 and folio 120 give XMLT33F120RE followed by the issuer
-                    ' RUT and .xml. If the save fails, the path does not exist and EnviaCorreo
-                    ' drops it as an attachment.
-                    ArchivoXMl = "C:\drabetia\paso\XMLT" & TipoDte & "F" & Folio_dte & "RE" & RutEmisorDte & ".xml"
-                    If IO.File.Exists(ArchivoXMl) Then
-                        IO.File.Delete(ArchivoXMl)
+                    RutEmisorDte = dr.Item("RUTEMIS")
+                    RUTRECEPTOR = dr.Item("RUTREC")
+                    UBIORIGEN = dr.Item("UBI_ORI")
+                    FIRMA_XML1 = dr.Item("XML_FIR_CL")
+                    Folio_dte = dr.Item("FOLIO_DTE")
+                    TipoDte = dr.Item("TIPO_DTE")
+
+
+                    Dim Documento As XmlDocument = New XmlDocument()
+                    ' Keeps the whitespace of the signed XML as loaded, because any change to the
+                    ' signed content breaks the signature.
+                    Documento.PreserveWhitespace = True
+                    '// Cargamos el documento XML y lo almacenamos internamente.
+                    Documento.LoadXml(FIRMA_XML1)
+
+                    Try
+                        ' For example, type 33 and folio 120 give XMLT33F120RE followed by the issuer
+                        ' RUT and .xml. If the save fails, the path does not exist and EnviaCorreo
+                        ' drops it as an attachment.
+                        ArchivoXMl = "C:\drabetia\paso\XMLT" & TipoDte & "F" & Folio_dte & "RE" & RutEmisorDte & ".xml"
+                        If IO.File.Exists(ArchivoXMl) Then
+                            IO.File.Delete(ArchivoXMl)
+                        End If
+
+                        Documento.Save(ArchivoXMl)
+
+                    Catch ex As Exception
+
+                    End Try
+
+                    Dim cmd1 As New OleDbCommand
+                    cmd1.Connection = cn
+                    cmd1.CommandText = "select *  from PARFAC#DBF where RUT_EMP= ?"
+                    cmd1.Parameters.AddWithValue("@RUT_EMP", RutEmisorDte)
+                    Dim dr1 As OleDbDataReader
+
+                    dr1 = cmd1.ExecuteReader()
+                    If dr1.Read Then
+
+                        rutafirma = dr1.Item("DIR_CORREO")
+                        clave = dr1.Item("CLAVEUSU")
+                        servidor = dr1.Item("EMAILDTE")
+                        puerto = dr1.Item("PUERTO")
+
+                    Else
+                        ' These fixed sender settings are used when PARFAC has no row for the issuer.
+                        rutafirma = "usuario@correo.example"
+
+                        clave = "<PASSWORD>"
+                        servidor = "smtp.gmail.com"
+                        puerto = "587"
                     End If
 
-                    Documento.Save(ArchivoXMl)
-
-                Catch ex As Exception
-
-                End Try
-
-                Dim cmd1 As New OleDbCommand
-                cmd1.Connection = cn
-                cmd1.CommandText = "select *  from PARFAC#DBF where RUT_EMP= ?"
-                cmd1.Parameters.AddWithValue("@RUT_EMP", RutEmisorDte)
-                Dim dr1 As OleDbDataReader
-
-                dr1 = cmd1.ExecuteReader()
-                If dr1.Read Then
-
-                    rutafirma = dr1.Item("DIR_CORREO")
-                    clave = dr1.Item("CLAVEUSU")
-                    servidor = dr1.Item("EMAILDTE")
-                    puerto = dr1.Item("PUERTO")
-
-                Else
-                    ' These fixed sender settings are used when PARFAC has no row for the issuer.
-                    rutafirma = "usuario@correo.example"
-
-                    clave = "<PASSWORD>"
-                    servidor = "smtp.gmail.com"
-                    puerto = "587"
-                End If
-
-                dr1.Close()
-                cmd1.Parameters.Clear()
-                cmd1.CommandText = "select MAIL from CORRSII where RUT = ?"
-                cmd1.Parameters.AddWithValue("@RUT", RUTRECEPTOR)
-
-                dr1 = cmd1.ExecuteReader()
-                If dr1.Read Then
-                    rutrec = dr1.Item("MAIL")
-                Else
-                    rutrec = "usuario@correo.example"
-                End If
-
-                dr1.Close()
-
-                Try
-                    ' Positional mapping: host, sender, display name, password, port, subject,
-                    ' recipient. The saved XML and UBI_ORI are the two attachments, and SSL is on.
-                    EnviaCorreo(servidor, rutafirma, "Envio DTE XXXXXXXXXXXXX", clave, puerto, "Envio de DTE Tipo " & TipoDte & " Folio " & Folio_dte & " Rut Receptor " & RUTRECEPTOR, rutrec, ArchivoXMl, UBIORIGEN, True, "")
-                    Console.WriteLine("Correo enviado correctamente")
+                    dr1.Close()
                     cmd1.Parameters.Clear()
-                    ' This runs only when EnviaCorreo did not throw. ENV_OC = '1' keeps the row
-                    ' out of the next selection.
-                    cmd1.CommandText = "update ESTDTE set ENV_OC = '1',FECENVOC = ? where TIPO_DTE = ? and FOLIO_DTE = ? and RUTEMIS = ?"
-                    cmd1.Parameters.AddWithValue("@FECENVOC", Format(Now(), "yyyyMMdd"))
-                    cmd1.Parameters.AddWithValue("@TIPO_DTE", TipoDte)
-                    cmd1.Parameters.AddWithValue("@FOLIO_DTE", Val(Folio_dte))
-                    cmd1.Parameters.AddWithValue("@RUTEMIS", RutEmisorDte)
+                    cmd1.CommandText = "select MAIL from CORRSII where RUT = ?"
+                    cmd1.Parameters.AddWithValue("@RUT", RUTRECEPTOR)
+
+                    dr1 = cmd1.ExecuteReader()
+                    If dr1.Read Then
+                        rutrec = dr1.Item("MAIL")
+                    Else
+                        rutrec = "usuario@correo.example"
+                    End If
+
+                    dr1.Close()
+
                     Try
-                        cmd1.ExecuteNonQuery()
+                        ' Positional mapping: host, sender, display name, password, port, subject,
+                        ' recipient. The saved XML and UBI_ORI are the two attachments, and SSL is on.
+                        If EnviaCorreo(servidor, rutafirma, "Envio DTE XXXXXXXXXXXXX", clave, puerto, "Envio de DTE Tipo " & TipoDte & " Folio " & Folio_dte & " Rut Receptor " & RUTRECEPTOR, rutrec, ArchivoXMl, UBIORIGEN, True, "") Then
+                            Console.WriteLine("Correo enviado correctamente")
+                            cmd1.Parameters.Clear()
+                            ' This runs only when EnviaCorreo sent the mail. ENV_OC = '1' keeps the row
+                            ' out of the next selection.
+                            cmd1.CommandText = "update ESTDTE set ENV_OC = '1',FECENVOC = ? where TIPO_DTE = ? and FOLIO_DTE = ? and RUTEMIS = ?"
+                            cmd1.Parameters.AddWithValue("@FECENVOC", Format(Now(), "yyyyMMdd"))
+                            cmd1.Parameters.AddWithValue("@TIPO_DTE", TipoDte)
+                            cmd1.Parameters.AddWithValue("@FOLIO_DTE", Val(Folio_dte))
+                            cmd1.Parameters.AddWithValue("@RUTEMIS", RutEmisorDte)
+                            Try
+                                cmd1.ExecuteNonQuery()
+                            Catch ex As Exception
+                                Console.WriteLine("Error al actualizar estado de envio de correo")
+                            End Try
+                        Else
+                            Console.WriteLine("Error de envio de correo")
+                        End If
+
                     Catch ex As Exception
-                        Console.WriteLine("Error al actualizar estado de envio de correo")
+                        Console.WriteLine("Error de envio de correo")
                     End Try
 
                 Catch ex As Exception
-                    Console.WriteLine("Error de envio de correo")
+                    Console.WriteLine("Error al procesar documento:" & vbCrLf & ex.Message)
                 End Try
 
             End While
@@ -232,7 +243,9 @@ Module Module1
             dr.Close()
 
         Catch ex As Exception
-
+            Console.WriteLine("Error al buscar documentos:" & vbCrLf & ex.Message)
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -298,6 +311,9 @@ Module Module1
         Catch ex As SmtpException
             Console.WriteLine(ex.ToString)
             Return False
+        Finally
+            Correo.Dispose()
+            Cliente.Dispose()
         End Try
     End Function
 

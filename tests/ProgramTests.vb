@@ -15,10 +15,7 @@ Public Class ProgramTests
     Private ReadOnly Smtp As Process
 
     Public Sub New()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Port = FreePort()
         Smtp = Process.Start("bash", {Path.Combine(Root(), "stubs", "smtp.sh"), Port.ToString(), Work})
         For attempt = 1 To 100
             Try
@@ -36,6 +33,13 @@ Public Class ProgramTests
         Smtp.WaitForExit()
         Directory.Delete(Work, True)
     End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+    End Function
 
     Private Shared Function Root() As String
         Dim folder = AppContext.BaseDirectory
@@ -83,6 +87,11 @@ Public Class ProgramTests
         Assert.Contains(Base64("Adjuntamos la factura"), mail)
         Assert.Contains("name=factura.pdf", mail)
         Assert.Contains(Base64("%PDF-1.4 factura"), mail)
+
+        ' No server on the port: the failed send is reported as such.
+        output = Run(Work, Program, "dte@emisor.example", "clave", "localhost", FreePort().ToString(), attachment, "cliente@receptor.example")
+        Assert.Contains("Error de envio de correo", output)
+        Assert.DoesNotContain("Correo enviado correctamente", output)
     End Sub
 
     <Fact>
@@ -92,8 +101,9 @@ Public Class ProgramTests
         Assert.Empty(Mails())
     End Sub
 
-    ' tests/data: two pending documents of two issuers (the receiver of the second has no CORRSII row),
-    ' one in state RCH and one already sent. PARFAC holds PORT where the stand-in's port goes.
+    ' tests/data: a pending document with no signed XML, two pending documents of two issuers (the receiver
+    ' of the second has no CORRSII row), one in state RCH and one already sent. PARFAC holds PORT where the
+    ' stand-in's port goes.
     <Fact>
     Public Sub BatchMailsEachPendingDocumentOnce()
         Dim tables = Path.Combine(Work, "tablas")
@@ -107,13 +117,20 @@ Public Class ProgramTests
             File.Copy(built, Path.Combine(copy, Path.GetFileName(built)))
         Next
         Dim parfac = Path.Combine(tables, "PARFAC.DBF")
-        File.WriteAllText(parfac, File.ReadAllText(parfac, Encoding.Latin1).Replace("PORT ", Port.ToString().PadRight(5)), Encoding.Latin1)
+        Dim parfacData = File.ReadAllText(parfac, Encoding.Latin1)
+        File.WriteAllText(parfac, parfacData.Replace("PORT ", FreePort().ToString().PadRight(5)), Encoding.Latin1)
         File.WriteAllText(Path.Combine(copy, "EnviaCorreoSQL.dll.config"),
             $"<configuration><appSettings><add key=""correo_defecto"" value=""usuario@correo.example"" /><add key=""base_datos"" value=""{tables}"" /></appSettings></configuration>")
 
-        ' A port that is not a number makes the manual send throw, and then the batch runs.
+        ' A port that is not a number makes the manual send throw, and then the batch runs. First no server
+        ' takes the mails, and the documents stay pending.
         Dim output = Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
         Assert.Contains("Error de envio de correo", output)
+        Assert.DoesNotContain("Correo enviado correctamente", output)
+
+        File.WriteAllText(parfac, parfacData.Replace("PORT ", Port.ToString().PadRight(5)), Encoding.Latin1)
+        output = Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
+        Assert.Contains("Error al procesar documento", output)
         Dim sent = Mails().OrderBy(Function(mail) mail.Contains("Folio 7 ")).ToArray()
         Assert.Equal(2, sent.Length)
         Assert.Contains("From: ""Envio DTE XXXXXXXXXXXXX"" <dte@emisor1.example>", sent(0))

@@ -20,6 +20,10 @@ Namespace Global.System.Data.OleDb
         Public Sub Open()
             If Not Directory.Exists(Folder) Then Throw New IOException("No existe la carpeta " & Folder)
         End Sub
+
+        ' Nothing stays open between statements.
+        Public Sub Close()
+        End Sub
     End Class
 
     Public Class OleDbParameterCollection
