@@ -118,18 +118,20 @@ Public Class ProgramTests
         Next
         Dim parfac = Path.Combine(tables, "PARFAC.DBF")
         Dim parfacData = File.ReadAllText(parfac, Encoding.Latin1)
-        File.WriteAllText(parfac, parfacData.Replace("PORT ", FreePort().ToString().PadRight(5)), Encoding.Latin1)
+        Dim setPort = Sub(value As Integer) File.WriteAllText(parfac, parfacData.Replace("PORT ", value.ToString().PadRight(5)), Encoding.Latin1)
+        ' A port that is not a number makes the manual send throw, and then the batch runs.
+        Dim runBatch = Function() Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
+        setPort(FreePort())
         File.WriteAllText(Path.Combine(copy, "EnviaCorreoSQL.dll.config"),
             $"<configuration><appSettings><add key=""correo_defecto"" value=""usuario@correo.example"" /><add key=""base_datos"" value=""{tables}"" /></appSettings></configuration>")
 
-        ' A port that is not a number makes the manual send throw, and then the batch runs. First no server
-        ' takes the mails, and the documents stay pending.
-        Dim output = Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
+        ' First no server takes the mails, and the documents stay pending.
+        Dim output = runBatch()
         Assert.Contains("Error de envio de correo", output)
         Assert.DoesNotContain("Correo enviado correctamente", output)
 
-        File.WriteAllText(parfac, parfacData.Replace("PORT ", Port.ToString().PadRight(5)), Encoding.Latin1)
-        output = Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
+        setPort(Port)
+        output = runBatch()
         Assert.Contains("Error al procesar documento", output)
         Dim sent = Mails().OrderBy(Function(mail) mail.Contains("Folio 7 ")).ToArray()
         Assert.Equal(2, sent.Length)
@@ -144,7 +146,7 @@ Public Class ProgramTests
         Assert.Contains("XMLT52F7RE76000002-2.xml", sent(1))
         Assert.Contains("name=guia7.pdf", sent(1))
 
-        Run(tables, Path.Combine(copy, "EnviaCorreoSQL.dll"), "dte@emisor.example", "clave", "localhost", "abc", "x")
+        runBatch()
         Assert.Equal(2, Mails().Length)
     End Sub
 End Class
