@@ -16,34 +16,34 @@ Module Module1
     Sub Main(ByVal args As String())
 
 
-        Dim TipoDte, Folio, rutemis, rutrec, servidorsii As String
+        Dim Puerto, Servidor, Usuario, Contraseña, Adjunto As String
         If args.Count > 0 Then 'mode manual, tiene argumentos
             ' Each Try absorbs the index error from a shorter argument list, leaving the variable
             ' Nothing. Nothing compares equal to "" in the check below, so a missing argument
             ' counts as empty.
             Try
-                rutemis = args(0)
+                Usuario = args(0)
             Catch ex As Exception
             End Try
             Try
-                rutrec = args(1)
+                Contraseña = args(1)
             Catch ex As Exception
             End Try
             Try
-                Folio = args(2)
+                Servidor = args(2)
             Catch ex As Exception
             End Try
             Try
-                TipoDte = args(3)
+                Puerto = args(3)
             Catch ex As Exception
             End Try
             Try
-                servidorsii = args(4)
+                Adjunto = args(4)
             Catch ex As Exception
             End Try
-            Dim Puerto As String
+            Dim Destinatario As String
             Try
-                Puerto = args(5)
+                Destinatario = args(5)
             Catch ex As Exception
             End Try
             Dim asunto As String
@@ -52,26 +52,25 @@ Module Module1
             Catch ex As Exception
                 asunto = ""
             End Try
-            Dim adjunto As String
-            Try
-                adjunto = args(7)
-            Catch ex As Exception
-                adjunto = ""
-            End Try
             Dim body As String
             Try
-                body = args(8)
+                body = args(7)
             Catch ex As Exception
                 body = ""
             End Try
+            Dim NombreUsuario As String
+            Try
+                NombreUsuario = args(8)
+            Catch ex As Exception
+                NombreUsuario = ""
+            End Try
             ' Only arguments 0 to 4 must be non-empty. The recipient (argument 5) is not checked
             ' here, and an empty one fails later inside the Try.
-            If rutemis <> "" And rutrec <> "" And TipoDte <> "" And Folio <> "" And servidorsii <> "" Then
+            If Usuario <> "" And Contraseña <> "" And Puerto <> "" And Servidor <> "" And Adjunto <> "" Then
                 Try
-                    ' Arguments map by position to the parameters, not to the local names: 0
-                    ' sender, 1 password, 2 SMTP host, 3 port, 4 attachment path, 5 recipient, 6
-                    ' subject, 7 body, 8 display name. SSL is always on.
-                    If EnviaCorreo(Folio, rutemis, body, rutrec, TipoDte, asunto, Puerto, servidorsii, "", True, adjunto) Then
+                    ' Arguments by position: 0 sender, 1 password, 2 SMTP host, 3 port, 4 attachment
+                    ' path, 5 recipient, 6 subject, 7 body, 8 display name. SSL is always on.
+                    If EnviaCorreo(Servidor, Usuario, NombreUsuario, Contraseña, Puerto, asunto, Destinatario, Adjunto, "", True, body) Then
                         Console.WriteLine("Correo enviado correctamente")
                     Else
                         Console.WriteLine("Error de envio de correo")
