@@ -128,8 +128,8 @@ Module Module1
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             Dim clave, puerto As String
-            Dim servidor, rutrec As String
-            Dim ArchivoXMl, rutafirma, TipoDte, Folio_dte As String
+            Dim servidor, destinatario As String
+            Dim ArchivoXMl, usuario, TipoDte, Folio_dte As String
 
             Dim RutEmisorDte As String
             Dim RUTRECEPTOR As String
@@ -179,14 +179,14 @@ Module Module1
                     dr1 = cmd1.ExecuteReader()
                     If dr1.Read Then
 
-                        rutafirma = dr1.Item("DIR_CORREO")
+                        usuario = dr1.Item("DIR_CORREO")
                         clave = dr1.Item("CLAVEUSU")
                         servidor = dr1.Item("EMAILDTE")
                         puerto = dr1.Item("PUERTO")
 
                     Else
                         ' These fixed sender settings are used when PARFAC has no row for the issuer.
-                        rutafirma = "usuario@correo.example"
+                        usuario = "usuario@correo.example"
 
                         clave = "<PASSWORD>"
                         servidor = "smtp.gmail.com"
@@ -200,9 +200,9 @@ Module Module1
 
                     dr1 = cmd1.ExecuteReader()
                     If dr1.Read Then
-                        rutrec = dr1.Item("MAIL")
+                        destinatario = dr1.Item("MAIL")
                     Else
-                        rutrec = "usuario@correo.example"
+                        destinatario = "usuario@correo.example"
                     End If
 
                     dr1.Close()
@@ -210,7 +210,7 @@ Module Module1
                     Try
                         ' Positional mapping: host, sender, display name, password, port, subject,
                         ' recipient. The saved XML and UBI_ORI are the two attachments, and SSL is on.
-                        If EnviaCorreo(servidor, rutafirma, "Envio DTE XXXXXXXXXXXXX", clave, puerto, "Envio de DTE Tipo " & TipoDte & " Folio " & Folio_dte & " Rut Receptor " & RUTRECEPTOR, rutrec, ArchivoXMl, UBIORIGEN, True, "") Then
+                        If EnviaCorreo(servidor, usuario, "Envio DTE XXXXXXXXXXXXX", clave, puerto, "Envio de DTE Tipo " & TipoDte & " Folio " & Folio_dte & " Rut Receptor " & RUTRECEPTOR, destinatario, ArchivoXMl, UBIORIGEN, True, "") Then
                             Console.WriteLine("Correo enviado correctamente")
                             cmd1.Parameters.Clear()
                             ' This runs only when EnviaCorreo sent the mail. ENV_OC = '1' keeps the row
